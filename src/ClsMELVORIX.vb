@@ -366,7 +366,7 @@ Public Class ClsMELVORIX
                               Dim sDrateRelLogoImage As String = IO.Path.Combine(Environment.CurrentDirectory, "Images", "LogoDrateRel.png")
                               Dim bi1 As Imaging.BitmapImage
                               bi1 = New Imaging.BitmapImage(New Uri(sDrateRelLogoImage))
-                              wWindow1.ImgDrateRelLogo.Source = bi1
+                              wWindow1.ImgEasyBeltaroLogo.Source = bi1
 
                               ' SET CUSTOM LOGO IMAGE 
                               Dim sCustomLogoImage As String = IO.Path.Combine(Environment.CurrentDirectory, "Images", "LogoCustom.png")
