@@ -46,13 +46,14 @@ Public Class HostTests
 
     ''' <summary>
     ''' Connects as MainWindow does, with the heartbeat loop running, and waits for a host
-    ''' heartbeat.
+    ''' heartbeat from this test's host.
     ''' </summary>
     Private Async Function ConnectWithHeartbeats() As Task
         Dim dtStart As DateTime = Now
         Call New ClsHostComms().SignalrServerConnect()
         lstLoops.Add(infiniteLoops.SendHeartbeatLoopTask())
-        Assert.True(Await WaitFor(Function() ClsMELVORIX.dtHostHeartbeatLastRx >= dtStart))
+        ' A heartbeat that the last test's connection had on its way can land just after dtStart.
+        Assert.True(Await WaitFor(Function() ClsMELVORIX.dtHostHeartbeatLastRx > dtStart.AddSeconds(1)))
     End Function
 
     <Fact>
