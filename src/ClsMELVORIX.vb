@@ -146,9 +146,13 @@ Public Class ClsMELVORIX
 
             For Each sLoopImageName In alImageList
                 ' The response is opened only so ResponseHeaders carries the host's
-                ' Content-Length. A failure here, such as a missing file on the host, leaves
-                ' through the outer Catch and skips the rest of the list.
-                wClient.OpenRead("http://" & sSignalrServerHostname & "/images/melvorix/" & sLoopImageName)
+                ' Content-Length, and closed at once. A failure here, such as a missing file on
+                ' the host, skips only that file.
+                Try
+                    wClient.OpenRead("http://" & sSignalrServerHostname & "/images/melvorix/" & sLoopImageName).Close()
+                Catch ex As Exception
+                    Continue For
+                End Try
                 ' A missing header converts to 0, which the check below treats as "do not
                 ' download".
                 Dim lFileSizeHost As Int64 = Convert.ToInt64(wClient.ResponseHeaders("Content-Length"))
@@ -202,7 +206,11 @@ Public Class ClsMELVORIX
             Dim wClient As New Net.WebClient
 
             For Each sLoopImageName In alSoundsList
-                wClient.OpenRead("http://" & sSignalrServerHostname & "/sounds/melvorix/" & sLoopImageName)
+                Try
+                    wClient.OpenRead("http://" & sSignalrServerHostname & "/sounds/melvorix/" & sLoopImageName).Close()
+                Catch ex As Exception
+                    Continue For
+                End Try
                 Dim lFileSizeHost As Int64 = Convert.ToInt64(wClient.ResponseHeaders("Content-Length"))
                 Dim lFileSizeLocal As Long = 0
                 Try

@@ -348,7 +348,9 @@ Class MainWindow
             ' .jpg ending must match the *.jpg filter in DeleteOldScreenshots, or these files are
             ' never cleaned up.
             Dim sScreenshotName As String = Environment.CurrentDirectory & "\Screenshots\" & Format(Now(), "yyyy-MM-dd HH.mm.ss.fff") & "-screenshot.jpg"
-            Tempimage.Save(sScreenshotName, System.Drawing.Imaging.ImageFormat.Bmp)
+            Tempimage.Save(sScreenshotName, System.Drawing.Imaging.ImageFormat.Jpeg)
+            TempGraphics.Dispose()
+            Tempimage.Dispose()
         Catch ex As Exception
         End Try
 
@@ -669,6 +671,8 @@ Class MainWindow
             Await Task.Delay(1000)
             If Not ClsMELVORIX.sPlaySound = "" Then
                 Dim mpPlayer As New MediaPlayer
+                ' The player is closed when the sound ends, which releases the file.
+                AddHandler mpPlayer.MediaEnded, Sub() mpPlayer.Close()
                 mpPlayer.Open(New Uri(Path.Combine(Environment.CurrentDirectory, "Sounds", ClsMELVORIX.sPlaySound)))
                 ' Clearing right after Open stops the same request from playing twice.
                 ClsMELVORIX.sPlaySound = ""
@@ -676,8 +680,9 @@ Class MainWindow
                 mpPlayer.Position = TimeSpan.Zero
                 mpPlayer.Play()
                 ' This waits until the media's duration is known, because the next step needs it.
+                ' The delay gives the window's thread back, so the media can open meanwhile.
                 While mpPlayer.NaturalDuration.HasTimeSpan = False
-
+                    Await Task.Delay(100)
                 End While
 
                 ' A positive override takes precedence over the length of the sound.

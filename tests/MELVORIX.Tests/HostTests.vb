@@ -60,8 +60,12 @@ Public Class HostTests
     Public Sub MediaIsFetchedWhenItsSizeDiffers()
         Dim sOldDirectory As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
+        Dim sHostMedia As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "media")
+        ' The host lacks the first listed image and sound; the rest are fetched all the same.
+        Dim sMissing() As String = {IO.Path.Combine(sHostMedia, "images", "LogoDrateRel.png"), IO.Path.Combine(sHostMedia, "sounds", "JackpotLarge1.mp3")}
+        Dim bMissing()() As Byte = sMissing.Select(Function(s) IO.File.ReadAllBytes(s)).ToArray()
         Try
-            Dim sHostMedia As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "media")
+            Array.ForEach(sMissing, AddressOf IO.File.Delete)
             Dim clsDisplay As New ClsMELVORIX
             clsDisplay.CreateLocalFolders()
             Dim bSameSize(IO.File.ReadAllBytes(IO.Path.Combine(sHostMedia, "images", "LogoCustom.png")).Length - 1) As Byte
@@ -81,6 +85,8 @@ Public Class HostTests
             Next
             Assert.Equal(bSameSize, IO.File.ReadAllBytes(IO.Path.Combine("Images", "LogoCustom.png")))
         Finally
+            IO.File.WriteAllBytes(sMissing(0), bMissing(0))
+            IO.File.WriteAllBytes(sMissing(1), bMissing(1))
             Dim sTempDirectory As String = Environment.CurrentDirectory
             Environment.CurrentDirectory = sOldDirectory
             IO.Directory.Delete(sTempDirectory, True)
