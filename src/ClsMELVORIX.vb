@@ -201,20 +201,20 @@ Public Class ClsMELVORIX
                 .Add("DingDingAplause.mp3")
             End With ' alSoundsList
 
-            Dim sLoopImageName As String
+            Dim sLoopSoundName As String
             Net.ServicePointManager.DefaultConnectionLimit = 1000
             Dim wClient As New Net.WebClient
 
-            For Each sLoopImageName In alSoundsList
+            For Each sLoopSoundName In alSoundsList
                 Try
-                    wClient.OpenRead("http://" & sSignalrServerHostname & "/sounds/melvorix/" & sLoopImageName).Close()
+                    wClient.OpenRead("http://" & sSignalrServerHostname & "/sounds/melvorix/" & sLoopSoundName).Close()
                 Catch ex As Exception
                     Continue For
                 End Try
                 Dim lFileSizeHost As Int64 = Convert.ToInt64(wClient.ResponseHeaders("Content-Length"))
                 Dim lFileSizeLocal As Long = 0
                 Try
-                    Dim fiFileInfo = New IO.FileInfo(Environment.CurrentDirectory & "\Sounds\" & sLoopImageName)
+                    Dim fiFileInfo = New IO.FileInfo(Environment.CurrentDirectory & "\Sounds\" & sLoopSoundName)
                     lFileSizeLocal = fiFileInfo.Length
                 Catch ex As Exception
 
@@ -222,13 +222,13 @@ Public Class ClsMELVORIX
 
                 If Not (lFileSizeHost = lFileSizeLocal) And Not (lFileSizeHost = 0) Then
                     Try
-                        Dim loByteArray As Byte() = wClient.DownloadData(New Uri("http://" & sSignalrServerHostname & "/sounds/melvorix/" & sLoopImageName))
-                        IO.File.WriteAllBytes(Environment.CurrentDirectory & "\Sounds\" & sLoopImageName, loByteArray)
+                        Dim loByteArray As Byte() = wClient.DownloadData(New Uri("http://" & sSignalrServerHostname & "/sounds/melvorix/" & sLoopSoundName))
+                        IO.File.WriteAllBytes(Environment.CurrentDirectory & "\Sounds\" & sLoopSoundName, loByteArray)
                     Catch ex As Exception
 
                     End Try
                 End If
-            Next sLoopImageName
+            Next sLoopSoundName
 
         Catch ex As Exception
 
@@ -350,10 +350,10 @@ Public Class ClsMELVORIX
                               End If
 
                               ' SET INCREMENT ANIMATION IMAGES LEVEL 1
-                              Dim sIncrementAnimationLevel1Image As String = IO.Path.Combine(Environment.CurrentDirectory, "Images", "IncrementAnimation.gif")
+                              Dim sIncrementAnimationImage As String = IO.Path.Combine(Environment.CurrentDirectory, "Images", "IncrementAnimation.gif")
                               ' SET INCREMENT ANIMATION IMAGE TO TWICE
                               WpfAnimatedGif.ImageBehavior.SetAnimatedSource(
-                                  wWindow1.ImgIncrementAnimationLevel1, New BitmapImage(New Uri(sIncrementAnimationLevel1Image)))
+                                  wWindow1.ImgIncrementAnimationLevel1, New BitmapImage(New Uri(sIncrementAnimationImage)))
                               ' An iteration count of 2 plays the GIF twice and then stops. All
                               ' three levels share IncrementAnimation.gif.
                               WpfAnimatedGif.ImageBehavior.SetRepeatBehavior(wWindow1.ImgIncrementAnimationLevel1, New System.Windows.Media.Animation.RepeatBehavior(2))
@@ -361,13 +361,13 @@ Public Class ClsMELVORIX
                               ' SET INCREMENT ANIMATION IMAGES LEVEL 2
                               ' SET INCREMENT ANIMATION IMAGE TO TWICE
                               WpfAnimatedGif.ImageBehavior.SetAnimatedSource(
-                                  wWindow1.ImgIncrementAnimationLevel2, New BitmapImage(New Uri(sIncrementAnimationLevel1Image)))
+                                  wWindow1.ImgIncrementAnimationLevel2, New BitmapImage(New Uri(sIncrementAnimationImage)))
                               WpfAnimatedGif.ImageBehavior.SetRepeatBehavior(wWindow1.ImgIncrementAnimationLevel2, New System.Windows.Media.Animation.RepeatBehavior(2))
 
                               ' SET INCREMENT ANIMATION IMAGES LEVEL 3
                               ' SET INCREMENT ANIMATION IMAGE TO TWICE
                               WpfAnimatedGif.ImageBehavior.SetAnimatedSource(
-                                  wWindow1.ImgIncrementAnimationLevel3, New BitmapImage(New Uri(sIncrementAnimationLevel1Image)))
+                                  wWindow1.ImgIncrementAnimationLevel3, New BitmapImage(New Uri(sIncrementAnimationImage)))
                               WpfAnimatedGif.ImageBehavior.SetRepeatBehavior(wWindow1.ImgIncrementAnimationLevel3, New System.Windows.Media.Animation.RepeatBehavior(2))
 
                               ' SET DRATEREL LOGO IMAGE 
@@ -478,10 +478,10 @@ Public Class ClsMELVORIX
             ' Format: mac|machine name|user name.
             sClientID = sMac & "|" & sComputerName & "|" & sLoggedOnUser
             ' GET VERSION NUMBER OF THIS APPLICATION
-            Dim fiFileInfo = FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location)
+            Dim fviFileVersionInfo = FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location)
             ' If the file cannot be opened at all, the outer Catch skips this part, so sClientID
             ' and sVersionNumber stay unset.
-            sVersionNumber = fiFileInfo.FileVersion
+            sVersionNumber = fviFileVersionInfo.FileVersion
 
         Catch ex As Exception
 

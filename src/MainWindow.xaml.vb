@@ -330,7 +330,7 @@ Class MainWindow
     ''' The capture copies from the screen origin at the window's size. The window is maximised on
     ''' the primary screen, so that is the area saved. All failures are ignored.
     ''' </summary>
-    Private Sub SaveScrenshot()
+    Private Sub SaveScreenshot()
         Try
             Dim bounds As System.Drawing.Rectangle = New System.Drawing.Rectangle()
             bounds.Width = Me.Width
@@ -708,8 +708,8 @@ Class MainWindow
             'save the window unless at attract
             If ClsMELVORIX.dtJackpotAnimationStarted.AddSeconds(ClsMELVORIX.iJackpotAnimationSeconds) > Now Or
                 ClsMELVORIX.dtHotSeatAnimationStarted.AddSeconds(ClsMELVORIX.iHotSeatAnimationSeconds) > Now Then
-                SaveScrenshot()
-                ' This runs after SaveScrenshot, which creates the Screenshots folder that
+                SaveScreenshot()
+                ' This runs after SaveScreenshot, which creates the Screenshots folder that
                 ' GetFiles needs.
                 DeleteOldScreenshots()
             End If
