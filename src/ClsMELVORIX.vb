@@ -247,12 +247,10 @@ Public Class ClsMELVORIX
 
                               ' SET BACKGROUND IMAGE 
                               Dim sBackgroundImage As String = IO.Path.Combine(Environment.CurrentDirectory, "Images", "Background" & iBackgroundImageIndex.ToString & ".png")
-                              Dim bi3 As Imaging.BitmapImage
                               ' The settings index picks BackgroundN.png; only Background1 to
                               ' Background12 are downloaded.
-                              bi3 = New Imaging.BitmapImage(New Uri(sBackgroundImage))
                               Dim wWindow1 As MainWindow = TryCast(Application.Current.Windows(0), MainWindow)
-                              wWindow1.ImgBackground.Source = bi3
+                              wWindow1.ImgBackground.Source = New Imaging.BitmapImage(New Uri(sBackgroundImage))
 
                               ' Example: on a 1080-high screen, each animation is 1180 high and
                               ' 708 wide (0.6 of its height).
@@ -372,15 +370,11 @@ Public Class ClsMELVORIX
 
                               ' SET DRATEREL LOGO IMAGE 
                               Dim sDrateRelLogoImage As String = IO.Path.Combine(Environment.CurrentDirectory, "Images", "LogoDrateRel.png")
-                              Dim bi1 As Imaging.BitmapImage
-                              bi1 = New Imaging.BitmapImage(New Uri(sDrateRelLogoImage))
-                              wWindow1.ImgEasyBeltaroLogo.Source = bi1
+                              wWindow1.ImgEasyBeltaroLogo.Source = New Imaging.BitmapImage(New Uri(sDrateRelLogoImage))
 
                               ' SET CUSTOM LOGO IMAGE 
                               Dim sCustomLogoImage As String = IO.Path.Combine(Environment.CurrentDirectory, "Images", "LogoCustom.png")
-                              Dim bi2 As Imaging.BitmapImage
-                              bi2 = New Imaging.BitmapImage(New Uri(sCustomLogoImage))
-                              wWindow1.ImgCustomLogo.Source = bi2
+                              wWindow1.ImgCustomLogo.Source = New Imaging.BitmapImage(New Uri(sCustomLogoImage))
 
                           End Sub)
     End Sub

@@ -216,7 +216,7 @@ Class MainWindow
                             End If
                         End If
 
-                        'the above needs the jackpot amounts from settings.ini
+                        'the above needs the jackpot min bets from the host
                         'the below changes name/text based on how many jackpot are currently being used
                         If ClsMELVORIX.iJackpotLevelCount = 1 Then
                             bJackpots(1) = True
